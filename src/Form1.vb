@@ -17,7 +17,7 @@ Public Class Form1
     Private Sub cmdScarica_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdScarica.Click
 
         Imposta()
-        Scarica("A")
+        WebService.Scarica("A")
         MsgBox("Procedura terminata", MsgBoxStyle.Information, "")
 
     End Sub
@@ -25,7 +25,7 @@ Public Class Form1
     Private Sub cmdCarica_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdCarica.Click
 
         Imposta()
-        Carica()
+        WebService.Carica()
         MsgBox("Procedura terminata", MsgBoxStyle.Information, "")
 
     End Sub

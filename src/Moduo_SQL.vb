@@ -62,7 +62,7 @@ Module Moduo_SQL
 
 
     '---------------------------------------------------------
-    Public Function cp_ToStr(ByVal T As String, ByVal var) As String
+    Public Function cp_ToStr(ByVal T As String, ByVal var As Object) As String
 
         ' Turns a value into an Access SQL literal by type code: "T" quotes and doubles
         ' apostrophes (O'Brien gives 'O''Brien'), "L" gives -1 or 0, "D" gives #MM/dd/yyyy# or
