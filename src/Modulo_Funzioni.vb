@@ -14,6 +14,7 @@ Module Modulo_Funzioni
     Public strUserID As String
     Public strPassword As String
     Public strFileArchivio As String
+    Public strUrlWebService As String
     Public blnCancellaImportati As Boolean
     Private fileIOPerm1 As FileIOPermission
 
@@ -80,7 +81,7 @@ Module Modulo_Funzioni
         Dim objFile As System.IO.FileStream
         Try
             objFile = New System.IO.FileStream(FullPath, IO.FileMode.Create)
-            objFile.Write(byteData, 0, byteData.Length - 1)
+            objFile.Write(byteData, 0, byteData.Length)
             objFile.Close()
             bAns = True
         Catch Ex As Exception
@@ -99,7 +100,7 @@ Module Modulo_Funzioni
         Try
             objFile = New System.IO.FileStream(FullPath, IO.FileMode.Open)
             nSize = objFile.Length
-            ReDim byteData(nSize)
+            ReDim byteData(nSize - 1)
             objFile.Read(byteData, nCount, nSize)
             objFile.Close()
             bAns = True
@@ -171,6 +172,9 @@ Module Modulo_Funzioni
             strPassword = FileIni.Read("PARAMETRI", "PASSWORD", NFILE_INI)
             ' The password is never echoed to the console.
             Console.WriteLine("strPassword: " & "??????")
+            ' Where the assignments service is reached; empty keeps the proxy's default address.
+            strUrlWebService = FileIni.Read("PARAMETRI", "URLWEBSERVICE", NFILE_INI)
+            Console.WriteLine("strUrlWebService: " & strUrlWebService)
 
             'CANCELLAIMPORTATI
             blnCancellaImportati = IIf(UCase(FileIni.Read("PARAMETRI", "CANCELLAIMPORTATI", NFILE_INI)) = "N", False, True)

@@ -25,6 +25,7 @@ Public Class WebService
         Dim strCarica As String
 
         oIncaricoWsBean = New it.collaboratorionline.www.IncaricoWSLocalService
+        If strUrlWebService <> "" Then oIncaricoWsBean.Url = strUrlWebService
         Dim blnError As Boolean
         blnError = False
         intErrori = 0
@@ -111,7 +112,7 @@ Public Class WebService
                         strSQL = strSQL & cp_ToStr("T", strCarica) & ", "
                         ' The # delimited date literal is written month first, whatever the
                         ' machine's locale.
-                        strSQL = strSQL & "#" & Format(Now, "MM/dd/yyyy hh:mm") & "#, "
+                        strSQL = strSQL & "#" & Format(Now, "MM/dd/yyyy HH:mm") & "#, "
                         strSQL = strSQL & cp_ToStr("T", "") & ", "
                         strSQL = strSQL & cp_ToStr("T", guidMessaggio) & ", "
                         strSQL = strSQL & cp_ToStr("N", numAttach) & ", "
@@ -203,6 +204,7 @@ Public Class WebService
         Dim documento() As Byte
         Dim oIncaricoWsBean As it.collaboratorionline.www.IncaricoWSLocalService
         oIncaricoWsBean = New it.collaboratorionline.www.IncaricoWSLocalService()
+        If strUrlWebService <> "" Then oIncaricoWsBean.Url = strUrlWebService
         ' The timeout is in milliseconds: 3,000,000 ms is 50 minutes.
         oIncaricoWsBean.Timeout = 3000000 'timeout 50 minuti
 
