@@ -1,7 +1,7 @@
 -- The archive's tables, with the columns that the program's SQL names, for the SQLite stand-in of
 -- the Access archive (stubs/OleDb.vb). Make an archive with: sqlite3 FILE < stubs/archivio.sql
 CREATE TABLE INBOX (
-    F_INB__MESSAGEID TEXT PRIMARY KEY,
+    F_INB__MESSAGEID TEXT,
     F_INB_______FROM TEXT,
     F_INB_EMAIL_FROM TEXT,
     F_INB_________TO TEXT,
@@ -17,10 +17,10 @@ CREATE TABLE INBOX (
 CREATE TABLE ATTACH (
     F_ATT__MESSAGEID TEXT,
     F_ATT__ORIGINALE TEXT,
-    F_ATT___ATTACHID TEXT PRIMARY KEY
+    F_ATT___ATTACHID TEXT
 );
 CREATE TABLE OUTBOX (
-    F_OUT_ID INTEGER PRIMARY KEY,
+    F_OUT_ID INTEGER,
     F_OUT_IDMESS TEXT,
     F_OUT_FLGSTA TEXT,
     F_OUT_DATMES TEXT,
