@@ -115,7 +115,10 @@ Public Class ProgrammaTests
         File.WriteAllText(Programma.FileIniPath, File.ReadAllText(Programma.FileIniPath).Replace("PATHATTACH=" & prog.Allegati, "PATHATTACH="))
         Using finestra As Process = Programma.Avvia("mono", Programma.Quote(Programma.Exe))
             Try
-                Xdotool("search --sync --name ^WebServiceLorviro$ windowfocus --sync")
+                Xdotool("search --sync --name ^WebServiceLorviro$")
+                ' Keys sent before the form has set its focus are lost.
+                Threading.Thread.Sleep(3000)
+                Xdotool("search --name ^WebServiceLorviro$ windowfocus --sync")
                 Xdotool("key Tab Tab Tab Tab Tab")
                 Xdotool("type " & prog.Allegati)
                 Xdotool("key Tab Return")
