@@ -27,7 +27,7 @@ Namespace Global.System.Data.OleDb
             Dim builder As New Common.DbConnectionStringBuilder()
             Dim strFile As String
             builder.ConnectionString = ConnectionString
-            strFile = CStr(IIf(builder.ContainsKey("Data Source"), builder("Data Source"), ""))
+            strFile = If(builder.ContainsKey("Data Source"), CStr(builder("Data Source")), "")
             If Not File.Exists(strFile) Then Throw New FileNotFoundException("Could not find file '" & strFile & "'.", strFile)
             Sqlite = New SqliteConnection("Data Source=" & strFile)
             Sqlite.Open()
