@@ -39,7 +39,9 @@ Public Class FileIni
                 strText = File.ReadAllText(strFile)
                 ' The file keeps its own line ends.
                 If strText.Contains(vbLf) Then strNewLine = IIf(strText.Contains(vbCrLf), vbCrLf, vbLf)
-                If strText <> "" Then lines.AddRange(Split(strText.Replace(vbCrLf, vbLf).TrimEnd(vbLf), vbLf))
+                lines.AddRange(Split(strText.Replace(vbCrLf, vbLf), vbLf))
+                ' The last line end closes the last line; it opens no empty line.
+                If lines(lines.Count - 1) = "" Then lines.RemoveAt(lines.Count - 1)
             End If
             Find(lines, strSection, strKey, intSection, intKey, intEnd)
             If intKey >= 0 Then

@@ -29,11 +29,11 @@ Public Class FileIniTests
 
     <Fact>
     Public Sub Write_ReplacesInPlace_AddsToItsSection_AndKeepsOtherLines()
-        File.WriteAllText(strFile, "[MESSAGGIO]" & vbCrLf & "CODICEMANDATO=101" & vbCrLf & "ricevutaritorno = S" & vbCrLf & vbCrLf & "[PERIZIA]" & vbCrLf & "COMPAGNIA=7" & vbCrLf)
+        File.WriteAllText(strFile, "[MESSAGGIO]" & vbCrLf & "CODICEMANDATO=101" & vbCrLf & "ricevutaritorno = S" & vbCrLf & vbCrLf & "[PERIZIA]" & vbCrLf & "COMPAGNIA=7" & vbCrLf & vbCrLf)
         FileIni.Write("MESSAGGIO", "RicevutaRitorno", "N", strFile)
         FileIni.Write("messaggio", "NUOVA", "1", strFile)
         FileIni.Write("ALTRA", "CHIAVE", "x", strFile)
-        Assert.Equal("[MESSAGGIO]" & vbCrLf & "CODICEMANDATO=101" & vbCrLf & "ricevutaritorno =N" & vbCrLf & "NUOVA=1" & vbCrLf & vbCrLf & "[PERIZIA]" & vbCrLf & "COMPAGNIA=7" & vbCrLf & "[ALTRA]" & vbCrLf & "CHIAVE=x" & vbCrLf, File.ReadAllText(strFile))
+        Assert.Equal("[MESSAGGIO]" & vbCrLf & "CODICEMANDATO=101" & vbCrLf & "ricevutaritorno =N" & vbCrLf & "NUOVA=1" & vbCrLf & vbCrLf & "[PERIZIA]" & vbCrLf & "COMPAGNIA=7" & vbCrLf & vbCrLf & "[ALTRA]" & vbCrLf & "CHIAVE=x" & vbCrLf, File.ReadAllText(strFile))
         Assert.Equal("N", FileIni.Read("MESSAGGIO", "RICEVUTARITORNO", strFile))
     End Sub
 
