@@ -79,7 +79,6 @@ Public Class IncaricoWS
 
     <WebMethod(), SoapRpcMethod("", RequestNamespace:=REQ, ResponseNamespace:=RESP)>
     Public Function conferma(ByVal in0 As IncaricoRef) As <SoapElement("confermaReturn")> String
-        Allegati(in0.COD_MANDATO_FORNIT)
         Directory.CreateDirectory(Cartella("confermati"))
         Directory.Move(Cartella("incarichi", in0.COD_MANDATO_FORNIT), Cartella("confermati", in0.COD_MANDATO_FORNIT))
         Return "OK"
