@@ -92,9 +92,9 @@ Public Class IncaricoWS
         If Not Directory.Exists(Cartella("incarichi", in0)) And Not Directory.Exists(Cartella("confermati", in0)) Then
             Return "Incarico " & in0 & " non emesso: perizia rifiutata"
         End If
-        Directory.CreateDirectory(Cartella("perizie", in0))
+        Dim strDir As String = Directory.CreateDirectory(Cartella("perizie", in0)).FullName
         For Each allegato As AllegatoInfo In in1
-            File.WriteAllBytes(Path.Combine(Cartella("perizie", in0), Path.GetFileName(allegato.nomeFile)), allegato.documento)
+            File.WriteAllBytes(Path.Combine(strDir, Path.GetFileName(allegato.nomeFile)), allegato.documento)
         Next
         Return "OK"
     End Function
