@@ -29,7 +29,7 @@ Module Modulo_Funzioni
         Return UCase(Guid.NewGuid().ToString())
     End Function
 
-    Public Function SaveTextToFile(ByVal strData As String, ByVal FullPath As String, Optional ByVal ErrInfo As String = "") As Boolean
+    Public Function SaveTextToFile(ByVal strData As String, ByVal FullPath As String, Optional ByRef ErrInfo As String = "") As Boolean
         Dim bAns As Boolean = False
         Dim objReader As System.IO.StreamWriter
         Try
@@ -76,7 +76,7 @@ Module Modulo_Funzioni
         End Try
     End Sub
 
-    Public Function SaveBinaryToFile(ByVal byteData() As Byte, ByVal FullPath As String, Optional ByVal ErrInfo As String = "") As Boolean
+    Public Function SaveBinaryToFile(ByVal byteData() As Byte, ByVal FullPath As String, Optional ByRef ErrInfo As String = "") As Boolean
         Dim bAns As Boolean
         Dim objFile As System.IO.FileStream
         Try
@@ -90,7 +90,7 @@ Module Modulo_Funzioni
         Return bAns
     End Function
 
-    Public Function ReadFileToBinary(ByVal FullPath As String, Optional ByVal ErrInfo As String = "") As Byte()
+    Public Function ReadFileToBinary(ByVal FullPath As String, Optional ByRef ErrInfo As String = "") As Byte()
         Dim bAns As Boolean
         Dim objFile As System.IO.FileStream
         Dim nCount As Integer

@@ -46,11 +46,15 @@ Module Moduo_SQL
         End Try
     End Function
 
-    Public Function ExecuteSQL(ByVal sQuery As String) As Boolean
+    Public Function ExecuteSQL(ByVal sQuery As String, ByVal ParamArray valori() As Object) As Boolean
         Dim cm As OleDbCommand
         Try
             cm = New OleDbCommand(sQuery)
             cm.Connection = cnGlob
+            ' Each value fills the next ? of the statement, in order.
+            For Each valore As Object In valori
+                cm.Parameters.AddWithValue("", valore)
+            Next
             cm.ExecuteNonQuery()
         Catch sqlEx As SqlException
             MsgBox(sqlEx.Message.ToString)
@@ -77,8 +81,8 @@ Module Moduo_SQL
                 If Not IsDate(var) Then
                     cp_ToStr = "NULL"
                 Else
-                    If Format(var, "hh:nn") <> Format("00:00", "hh:nn") Then
-                        cp_ToStr = "#" & Format(var, "MM/dd/yyyy") & " " & Format(var, "hh:mm") & "#"
+                    If Format(var, "HH:mm") <> "00:00" Then
+                        cp_ToStr = "#" & Format(var, "MM/dd/yyyy") & " " & Format(var, "HH:mm") & "#"
                     Else
                         cp_ToStr = "#" & Format(var, "MM/dd/yyyy") & "#"
                     End If
@@ -91,8 +95,8 @@ Module Moduo_SQL
                 If CStr(var) = "" Then var = "0"
                 ' Where the locale's decimal separator is not a point, it is replaced, so "12,50"
                 ' becomes "12.50".
-                If Format(0, ".") <> "." Then
-                    cp_ToStr = Trim(Replace(var, Format(0, "."), "."))
+                If Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator <> "." Then
+                    cp_ToStr = Trim(Replace(var, Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator, "."))
                 Else
                     cp_ToStr = Trim(var)
                 End If

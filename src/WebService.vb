@@ -63,8 +63,9 @@ Public Class WebService
             For intCounter = incarichi.GetLowerBound(0) To incarichi.GetUpperBound(0)
 
                 ' Reset for each assignment, so an earlier failure does not block confirmation of
-                ' later ones.
+                ' later ones, and a later failure removes no rows of an earlier one.
                 blnError = False
+                guidMessaggio = ""
 
                 Try
 
@@ -172,14 +173,22 @@ Public Class WebService
                         WriteError(ex, "Errore ottenimento allegati incarico: " + intCounter.ToString, "WebService.Scarica()")
                     End Try
 
+                    ' A failed assignment keeps no rows in the archive, so the next run downloads
+                    ' it whole again instead of adding a second INBOX row.
+                    If blnError Then
+                        ExecuteSQL("DELETE FROM ATTACH WHERE F_ATT__MESSAGEID = ?", guidMessaggio)
+                        ExecuteSQL("DELETE FROM INBOX WHERE F_INB__MESSAGEID = ?", guidMessaggio)
+                    End If
 
                     'Cancella l'incarico dal server
                     If Not blnError And blnCancellaImportati Then
-                        ' This call has no per-assignment Try. An exception here jumps to the
-                        ' outer Catch, which skips the remaining assignments and the error
-                        ' summary.
-                        oIncaricoWsBean.conferma(incarichi(intCounter))
-                        Console.WriteLine("Incarico: " + intCounter.ToString + " confermato sul server!")
+                        ' A failed confirmation is logged; the remaining assignments still follow.
+                        Try
+                            oIncaricoWsBean.conferma(incarichi(intCounter))
+                            Console.WriteLine("Incarico: " + intCounter.ToString + " confermato sul server!")
+                        Catch ex As Exception
+                            WriteError(ex, "Errore conferma incarico: " + intCounter.ToString, "WebService.Scarica()")
+                        End Try
                     End If
                 End If
             Next
@@ -219,11 +228,12 @@ Public Class WebService
         ' This read runs outside the Try, so its failure is not written to the log below.
         rsOutbox = LeggiRecordset(strSQL)
 
-        ' A single Try covers the whole loop, so one failing upload ends all the later ones. Rows
-        ' already updated keep their new state.
+        ' This Try covers the loop as a whole; each report has its own Try, so one failing upload
+        ' is logged, leaves its row in state D and does not stop the later ones.
         Try
 
         For Each rOutbox In rsOutbox.Tables(0).Rows
+            Try
 
             Dim guid As String
             Dim strPath As String
@@ -355,6 +365,9 @@ Public Class WebService
 
                 End If
             End If
+            Catch ex As Exception
+                WriteError(ex, "Errore invio perizia: " & rOutbox("F_OUT_IDMESS"), "WebService.Carica()")
+            End Try
         Next
 
         'Stampa eccezzioni a video

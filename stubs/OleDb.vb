@@ -36,6 +36,10 @@ Namespace Global.System.Data.OleDb
 
     Public Class OleDbCommand
         Public Connection As OleDbConnection
+        ''' <summary>
+        ''' The values of the statement's ? marks, in order; their names count for nothing.
+        ''' </summary>
+        Public ReadOnly Parameters As SqliteParameterCollection = New SqliteCommand().Parameters
         Private ReadOnly strSQL As String
 
         Public Sub New(ByVal sql As String)
@@ -44,6 +48,9 @@ Namespace Global.System.Data.OleDb
 
         Public Function ExecuteNonQuery() As Integer
             Using cmd As New SqliteCommand(ToSqlite(strSQL), Connection.Sqlite)
+                For Each p As SqliteParameter In Parameters
+                    cmd.Parameters.AddWithValue("", p.Value)
+                Next
                 Return cmd.ExecuteNonQuery()
             End Using
         End Function

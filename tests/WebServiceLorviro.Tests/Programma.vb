@@ -13,6 +13,11 @@ Public Class Programma
     Public Shared ReadOnly Exe As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "WebServiceLorviro.exe")
     Public Shared ReadOnly FileIniPath As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "WebServiceLorviro.ini")
     Public Shared ReadOnly FileLog As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "WebServiceLorviro.log")
+    ''' <summary>
+    ''' The time zone of the runs: one where it is three in the afternoon now (UTC-9 to UTC+14;
+    ''' Etc/GMT-N is N hours ahead), so that a time written on the 12-hour clock shows.
+    ''' </summary>
+    Public Shared ReadOnly Fuso As TimeZoneInfo = TimeZoneInfo.FindSystemTimeZoneById("Etc/GMT" & (9 - (48 - Date.UtcNow.Hour) Mod 24).ToString("+0;-0"))
 
     Public ReadOnly Cartella As String = Path.Combine(Path.GetTempPath(), "wsl-" & Guid.NewGuid().ToString("N"))
     Public ReadOnly Archivio As String = Path.Combine(Cartella, "archivio.db")
@@ -70,6 +75,7 @@ Public Class Programma
         info.RedirectStandardInput = True
         info.RedirectStandardOutput = True
         info.EnvironmentVariables("MONO_IOMAP") = "all"
+        info.EnvironmentVariables("TZ") = Fuso.Id
         Return Process.Start(info)
     End Function
 

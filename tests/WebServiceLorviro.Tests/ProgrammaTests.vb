@@ -24,9 +24,9 @@ Public Class ProgrammaTests
     Public Sub Scarica_ScriveIncarichiEAllegatiNellArchivio_EConferma()
         prog.Incarico(101)
         prog.Incarico(102)
-        Dim prima As Date = Now.AddMinutes(-1)
+        Dim prima As Date = TimeZoneInfo.ConvertTime(Date.UtcNow.AddMinutes(-1), Programma.Fuso)
         prog.Esegui("/R")
-        Dim dopo As Date = Now.AddMinutes(1)
+        Dim dopo As Date = TimeZoneInfo.ConvertTime(Date.UtcNow.AddMinutes(1), Programma.Fuso)
         Dim inbox() As String = prog.Sql("SELECT F_INB____SUBJECT, F_INB__NUMATTACH, F_INB_DATAARRIVO FROM INBOX").Split(ChrW(10))
         Assert.Equal(2, inbox.Length)
         For Each strRiga As String In inbox
@@ -49,6 +49,19 @@ Public Class ProgrammaTests
         Assert.Equal(0, Directory.GetDirectories(Path.Combine(prog.Dati, "incarichi")).Length)
         Assert.True(Directory.Exists(Path.Combine(prog.Dati, "confermati", "101")))
         Assert.True(Directory.Exists(Path.Combine(prog.Dati, "confermati", "102")))
+    End Sub
+
+    ''' <summary>
+    ''' An attachment that the service lists but can't deliver (a broken link in its folder).
+    ''' </summary>
+    <Fact>
+    Public Sub Scarica_AllegatoNonScaricato_NonLasciaRigheENonConferma()
+        prog.Incarico(101)
+        Process.Start("ln", "-s manca " & Programma.Quote(Path.Combine(prog.Dati, "incarichi", "101", "zz.pdf"))).WaitForExit()
+        prog.Esegui("/R")
+        Assert.Equal("0|0", prog.Sql("SELECT (SELECT COUNT(*) FROM INBOX), (SELECT COUNT(*) FROM ATTACH)"))
+        Assert.Contains("Errore download allegato 2", File.ReadAllText(Programma.FileLog))
+        Assert.True(Directory.Exists(Path.Combine(prog.Dati, "incarichi", "101")))
     End Sub
 
     <Fact>
@@ -81,12 +94,17 @@ Public Class ProgrammaTests
         Perizia("M1", 101, pdf)
         Perizia("M2", 999, pdf)
         Perizia("M3", 101, pdf)
-        prog.Sql("INSERT INTO OUTBOX VALUES (1, 'M1', 'D', '2026-12-01', NULL), (2, 'M2', 'D', '2026-12-02', NULL), (3, 'M3', 'I', '2026-12-03', 'inviata')")
+        ' The oldest report has lost its document: its upload fails, and the later ones still go.
+        Perizia("M0", 101, pdf)
+        File.Delete(prog.Allegati & "M0/DOC")
+        prog.Sql("INSERT INTO OUTBOX VALUES (0, 'M0', 'D', '2026-11-30', NULL), (1, 'M1', 'D', '2026-12-01', NULL), (2, 'M2', 'D', '2026-12-02', NULL), (3, 'M3', 'I', '2026-12-03', 'inviata')")
         prog.Esegui("/I")
         Dim outbox() As String = prog.Sql("SELECT F_OUT_FLGSTA, F_OUT__ESITO FROM OUTBOX ORDER BY F_OUT_ID").Split(ChrW(10))
-        Assert.Equal("I|OK", outbox(0))
-        Assert.Equal("E|Incarico 999 non emesso: perizia rifiutata", outbox(1))
-        Assert.Equal("I|inviata", outbox(2))
+        Assert.Equal("D|", outbox(0))
+        Assert.Equal("I|OK", outbox(1))
+        Assert.Equal("E|Incarico 999 non emesso: perizia rifiutata", outbox(2))
+        Assert.Equal("I|inviata", outbox(3))
+        Assert.Contains("Errore invio perizia: M0", File.ReadAllText(Programma.FileLog))
         Dim strPerizie As String = Path.Combine(prog.Dati, "perizie", "101")
         Assert.Equal(pdf, File.ReadAllBytes(Path.Combine(strPerizie, "perizia.pdf")))
         Assert.Equal(File.ReadAllBytes(prog.Allegati & "M1/INI"), File.ReadAllBytes(Path.Combine(strPerizie, "messaggio.ini")))
