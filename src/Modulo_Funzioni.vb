@@ -183,7 +183,7 @@ Module Modulo_Funzioni
             Console.WriteLine("Apertura connessione DB...")
             ' The database must be open before any mode runs; Open_cnGLob has already logged the
             ' failure, so Main just stops.
-            If Not (Moduo_SQL.Open_cnGLob()) Then
+            If Not (Modulo_SQL.Open_cnGLob()) Then
                 Exit Sub
             End If
             Console.WriteLine("Connessione DB OK")

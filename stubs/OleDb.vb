@@ -1,7 +1,7 @@
 ' STAND-IN for the Jet OLE DB provider (System.Data.OleDb), which Mono does not implement: the
-' three classes that Moduo_SQL uses, with only the members it calls, handing on to SQLite through
+' three classes that Modulo_SQL uses, with only the members it calls, handing on to SQLite through
 ' Mono.Data.Sqlite. Compiled into the program only where the OS is not Windows; a type declared in
-' the project's sources wins over System.Data's, so Moduo_SQL stays as it is. The archive named by
+' the project's sources wins over System.Data's, so Modulo_SQL stays as it is. The archive named by
 ' the connection string's Data Source is a SQLite file made from stubs/archivio.sql.
 Imports System.IO
 Imports System.Text.RegularExpressions

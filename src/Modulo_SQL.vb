@@ -6,7 +6,7 @@ Imports System.Data.SqlClient
 ''' <summary>
 ''' One shared connection, opened once at startup, serves every query in the program.
 ''' </summary>
-Module Moduo_SQL
+Module Modulo_SQL
     Public cnGlob As OleDbConnection
 
     Public Function Open_cnGLob() As Boolean
