@@ -25,7 +25,6 @@ Module Modulo_Funzioni
     ''' Returns a new GUID in upper case, in the usual 8-4-4-4-12 hex layout with hyphens.
     ''' </summary>
     Public Function getGuid() As String
-        Dim gu As Guid
         Return UCase(Guid.NewGuid().ToString())
     End Function
 
@@ -91,9 +90,7 @@ Module Modulo_Funzioni
     End Function
 
     Public Function ReadFileToBinary(ByVal FullPath As String, Optional ByRef ErrInfo As String = "") As Byte()
-        Dim bAns As Boolean
         Dim objFile As System.IO.FileStream
-        Dim nCount As Integer
         Dim nSize As Integer
         Dim byteData() As Byte
 
@@ -101,9 +98,8 @@ Module Modulo_Funzioni
             objFile = New System.IO.FileStream(FullPath, IO.FileMode.Open)
             nSize = objFile.Length
             ReDim byteData(nSize - 1)
-            objFile.Read(byteData, nCount, nSize)
+            objFile.Read(byteData, 0, nSize)
             objFile.Close()
-            bAns = True
         Catch Ex As Exception
             ErrInfo = Ex.Message
         End Try

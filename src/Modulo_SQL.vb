@@ -57,7 +57,7 @@ Module Modulo_SQL
             Next
             cm.ExecuteNonQuery()
         Catch sqlEx As SqlException
-            MsgBox(sqlEx.Message.ToString)
+            MsgBox(sqlEx.Message)
         Finally
             cm = Nothing
         End Try

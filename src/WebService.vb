@@ -13,7 +13,6 @@ Public Class WebService
         Dim incaricoInfo As it.collaboratorionline.www.IncaricoInfo
         Dim incaricoRef As it.collaboratorionline.www.IncaricoRef
 
-        Dim FileNameExt As String
         Dim guidMessaggio As String
         Dim guidAllegato As String
         Dim numAttach As Long
@@ -122,7 +121,6 @@ Public Class WebService
 
                         'Salvataggio sul DB allegato messaggio
                         guidAllegato = getGuid()
-                        FileNameExt = "messaggio.ini"
 
                         ' The ini file must exist before FileIni.Write edits it. It is stored
                         ' without an extension, under the attachment GUID.
@@ -210,7 +208,6 @@ Public Class WebService
     Public Shared Function Carica() As Long
 
         Dim allegati As it.collaboratorionline.www.AllegatoInfo()
-        Dim documento() As Byte
         Dim oIncaricoWsBean As it.collaboratorionline.www.IncaricoWSLocalService
         oIncaricoWsBean = New it.collaboratorionline.www.IncaricoWSLocalService()
         If strUrlWebService <> "" Then oIncaricoWsBean.Url = strUrlWebService
@@ -299,7 +296,7 @@ Public Class WebService
                     For Each carattere In NumeroSinistro.ToCharArray()
 
                         If Char.IsDigit(carattere) Then
-                            builder.Append(carattere.ToString())
+                            builder.Append(carattere)
                         End If
 
                     Next
@@ -325,9 +322,8 @@ Public Class WebService
                         nomefile = strPath & rAttach("F_ATT___ATTACHID")
 
                         'carica il file di messaggio sull'array di bytes
-                        documento = ReadFileToBinary(nomefile, "")
+                        allegato.documento = ReadFileToBinary(nomefile, "")
                         allegato.nomeFile = rAttach("F_ATT__ORIGINALE")
-                        allegato.documento = documento
 
                         'Dichiara la riferimento dell'allegato
                         Riferimento.COD_COMPAGNIA = CompagniaID
