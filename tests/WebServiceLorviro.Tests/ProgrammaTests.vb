@@ -27,7 +27,7 @@ Public Class ProgrammaTests
         Dim prima As Date = TimeZoneInfo.ConvertTime(Date.UtcNow.AddMinutes(-1), Programma.Fuso)
         prog.Esegui("/R")
         Dim dopo As Date = TimeZoneInfo.ConvertTime(Date.UtcNow.AddMinutes(1), Programma.Fuso)
-        Dim inbox() As String = prog.Sql("SELECT F_INB____SUBJECT, F_INB__NUMATTACH, F_INB_DATAARRIVO FROM INBOX").Split(ChrW(10))
+        Dim inbox() As String = prog.Sql("SELECT F_INB____SUBJECT, F_INB__NUMATTACH, F_INB_DATAARRIVO FROM INBOX").Split(ControlChars.Lf)
         Assert.Equal(2, inbox.Length)
         For Each strRiga As String In inbox
             Dim campi() As String = strRiga.Split("|"c)
@@ -37,7 +37,7 @@ Public Class ProgrammaTests
             Assert.InRange(arrivo, prima, dopo)
         Next
         Assert.Equal("3" & vbLf & "3", prog.Sql("SELECT COUNT(*) FROM ATTACH GROUP BY F_ATT__MESSAGEID"))
-        For Each strRiga As String In prog.Sql("SELECT F_ATT__ORIGINALE, F_ATT___ATTACHID FROM ATTACH").Split(ChrW(10))
+        For Each strRiga As String In prog.Sql("SELECT F_ATT__ORIGINALE, F_ATT___ATTACHID FROM ATTACH").Split(ControlChars.Lf)
             Dim campi() As String = strRiga.Split("|"c)
             Dim strFile As String = prog.Allegati & campi(1)
             If campi(0) = "messaggio.ini" Then
@@ -99,7 +99,7 @@ Public Class ProgrammaTests
         File.Delete(prog.Allegati & "M0/DOC")
         prog.Sql("INSERT INTO OUTBOX VALUES (0, 'M0', 'D', '2026-11-30', NULL), (1, 'M1', 'D', '2026-12-01', NULL), (2, 'M2', 'D', '2026-12-02', NULL), (3, 'M3', 'I', '2026-12-03', 'inviata')")
         prog.Esegui("/I")
-        Dim outbox() As String = prog.Sql("SELECT F_OUT_FLGSTA, F_OUT__ESITO FROM OUTBOX ORDER BY F_OUT_ID").Split(ChrW(10))
+        Dim outbox() As String = prog.Sql("SELECT F_OUT_FLGSTA, F_OUT__ESITO FROM OUTBOX ORDER BY F_OUT_ID").Split(ControlChars.Lf)
         Assert.Equal("D|", outbox(0))
         Assert.Equal("I|OK", outbox(1))
         Assert.Equal("E|Incarico 999 non emesso: perizia rifiutata", outbox(2))
